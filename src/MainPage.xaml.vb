@@ -8,6 +8,10 @@ Imports System.Windows.Media.Imaging
 Partial Public Class MainPage
     Inherits UserControl
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     Private wbmpStores() As WriteableBitmap
     Dim surBoardBack As Sprite
     Dim surBallBin As Sprite
@@ -709,7 +713,56 @@ Partial Public Class MainPage
         GameState = gsGameState.GSPLAYING
     End Sub
     Private Sub IsLoaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        Trig.BuildTables()
+        Randomize()
+        ReDim Pitch(94)
+        ReDim Messages(20)
+        ReDim Tips(20)
+        ReDim TheBalls(499)
+        ReDim wbmpStores(10)
+        ReDim strmSongs(2)
 
+        fntFont = New BmpFont With {.Index = 6, .w = 24, .h = 24, .FramesPerRow = 16, .exists = True}
+        InitFont()
+        BuildLevelMessages()
+
+        ' The stores in order: 0 to 6 hold the sprites' sheets, 7 the ball frames, 8 the splash,
+        ' 9 the game over and 10 the level screen.
+        Dim art() As String = {"boardback", "ballbin", "cannon", "ballsinbin", "ballview", "hose", "font", "balls", "splash", "gameover", "levelscreen"}
+        For i As Integer = 0 To 10
+            wbmpStores(i) = LoadBitmap("art/" & art(i) & ".png")
+        Next
+        For i As Integer = 0 To 2
+            strmSongs(i) = New Uri("music/song" & i & ".wav", UriKind.Relative)
+        Next
+
+        surBoardBack = New Sprite With {.Index = 0, .FramesPerRow = 1}
+        surBoardBack.SetCell(640, 480)
+        surBallBin = New Sprite With {.Index = 1, .FramesPerRow = 1, .x = 20, .y = 20}
+        surBallBin.SetCell(8, 160)
+        surCannon = New Sprite With {.Index = 2, .FramesPerRow = 1, .x = 240}
+        surCannon.SetCell(56, 32)
+        surBallsInBin = New Sprite With {.Index = 3, .FramesPerRow = 1, .x = 30}
+        surBallsInBin.SetCell(48, 60)
+        surBallView = New Sprite With {.Index = 4, .FramesPerRow = 1, .x = 84, .y = 264}
+        surBallView.SetCell(40, 16)
+        surHose = New hose With {.Index = 5, .FramesPerRow = 10, .x = 120}
+        surHose.SetCell(86, 120)
+        surTitle = New Sprite With {.Index = 8, .FramesPerRow = 1}
+        surTitle.SetCell(640, 480)
+        TheBoard = New board
+
+        Keys = New KeyHandler(Me)
+        AddHandler meMusic.MediaOpened, AddressOf LoopMusic
+        boolMusic = True
+        GameState = gsGameState.GSSPLASH
+
+        Dim tmrGame As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(33)}
+        AddHandler tmrGame.Tick, AddressOf GameLoop
+        tmrGame.Start()
+        Dim tmrSect As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(100)}
+        AddHandler tmrSect.Tick, AddressOf SectCount
+        tmrSect.Start()
     End Sub
     Dim durMusic As Duration
     Dim boolMusic As Boolean

@@ -9,7 +9,7 @@ Public Class board
     'board
     Dim TheBoard(9, 9) As Long
 
-    Dim rectCell As Rect
+    Dim rectCell As Rect = New Rect(0, 0, 32, 32)
     ''' <summary>
     ''' A new array holds 0, a valid colour, so run this first.
     ''' </summary>
