@@ -14,6 +14,7 @@ Public Class GameTests
     ReadOnly page As MainPage = CType(Application.Current.RootVisual, MainPage)
 
     Public Sub New()
+        ' The balls' colours come from Rnd: one seed keeps every run alike.
         Rnd(-1)
         Randomize(3)
         globals.score = 0
@@ -44,21 +45,14 @@ Public Class GameTests
     End Sub
 
     ''' <summary>
-    ''' The first row whose y is y0 + 32 * row and where the colour starts.
+    ''' The first y where the colour stands at x.
     ''' </summary>
-    Private Function RowOf(ByVal colour As Integer, ByVal x As Integer, ByVal y0 As Integer) As Integer
-        For y = 0 To 479
-            If Pixel(x, y) = colour Then Return (y - y0) \ 32
-        Next
-        Return -1
+    Private Function TopOf(ByVal colour As Integer, ByVal x As Integer) As Integer
+        Return Enumerable.Range(0, 480).First(Function(y) Pixel(x, y) = colour)
     End Function
 
     Private Function CannonRow() As Integer
-        Return RowOf(CANNON, 268, 7)
-    End Function
-
-    Private Function BinTop() As Integer
-        Return RowOf(BALLSINBIN, 40, 0) * 32 + (Enumerable.Range(0, 480).First(Function(y) Pixel(40, y) = BALLSINBIN) Mod 32)
+        Return (TopOf(CANNON, 268) - 7) \ 32
     End Function
 
     Private Function BallsInRow(ByVal r As Integer) As Integer
@@ -79,6 +73,21 @@ Public Class GameTests
         Tap(Key.Space)
         Frames(10)
     End Sub
+
+    ''' <summary>
+    ''' Fires as soon as the meter allows, into each row in turn when everyRow (else into the
+    ''' cannon's), until the screen turns to screen or limit shots are spent; gives the shots.
+    ''' </summary>
+    Private Function ShootUntil(ByVal screen As Integer, ByVal limit As Integer, ByVal everyRow As Boolean) As Integer
+        Dim shots = 0
+        While Pixel(5, 5) <> screen AndAlso shots < limit
+            If everyRow Then MoveCannonTo(9 - shots Mod 10)
+            Frames(8)
+            Tap(Key.Space)
+            shots += 1
+        End While
+        Return shots
+    End Function
 
     ''' <summary>
     ''' The width of the text drawn with the font on line y between x0 and x1.
@@ -108,7 +117,7 @@ Public Class GameTests
         Assert.EndsWith("song0.wav", page.meMusic.Source.OriginalString)
         Frames(30)
         ' The opening sweep spawned 20 of the level's 75 balls: 55 left put the bin's top at 121 - 11.
-        Assert.Equal(110, BinTop())
+        Assert.Equal(110, TopOf(BALLSINBIN, 40))
         Assert.Equal(9, CannonRow())
     End Sub
 
@@ -174,14 +183,14 @@ Public Class GameTests
         Frames(10)
         ' Nine overflows: the second needle stands at 208 + 9 * 13 degrees.
         Assert.Equal(390, NeedleTop(170))
-        Dim top = BinTop()
+        Dim top = TopOf(BALLSINBIN, 40)
         Frames(100 + 31)
         Assert.Equal(393, NeedleTop(170))
-        Assert.InRange(BinTop() - top, 3, 5)
+        Assert.InRange(TopOf(BALLSINBIN, 40) - top, 3, 5)
     End Sub
 
     <Fact>
-    Sub Job07BallsRollAndTheScoreShowsSixDigits()
+    Sub Job07BallsRollAndFourOfAColourClearAndScore()
         StartGame()
         Frames(10)
         Tap(Key.Space)
@@ -190,10 +199,20 @@ Public Class GameTests
         Frames(1)
         Assert.Equal(BALL, Pixel(296 + 3 * 32, 25 + 9 * 32))
         Assert.NotEqual(BALL, Pixel(296 + 2 * 32, 25 + 9 * 32))
-        globals.score = 420
-        Frames(1)
-        ' "score:000420": the advances of its first eleven glyphs (pitch plus one) and a last cell.
-        Assert.Equal(158 + 24, TextWidth(395, 640, 380))
+        ' The balls' colours are random: every ball still to come is made colour 3, so four shots
+        ' into one row make a four.
+        Dim balls = CType(GetType(MainPage).GetField("TheBalls", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(page), Long())
+        For i = 0 To 499
+            balls(i) = 3
+        Next
+        For i = 1 To 3
+            Fire()
+        Next
+        Assert.Equal(0L, globals.score)
+        Fire()
+        Assert.Equal(10L, globals.score)
+        ' "score:000010": the advances of its first eleven glyphs (pitch plus one) and a last cell.
+        Assert.Equal(161 + 24, TextWidth(395, 640, 380))
     End Sub
 
     <Fact>
@@ -211,18 +230,11 @@ Public Class GameTests
     <Fact>
     Sub Job09LevelEndsWhenTheBallsRunOut()
         StartGame()
-        Dim shots = 0
-        While Pixel(5, 5) <> LEVELSCREEN AndAlso shots < 80
-            MoveCannonTo(9 - shots Mod 10)
-            Frames(8)
-            Tap(Key.Space)
-            shots += 1
-        End While
+        Assert.InRange(ShootUntil(LEVELSCREEN, 80, True), 55, 60)
         Assert.Equal(LEVELSCREEN, Pixel(5, 5))
-        Assert.InRange(shots, 55, 60)
         Frames(100 + 31)
         ' Level 2 holds 125 to 175 balls, 20 of them spent by the sweep.
-        Assert.InRange(BinTop(), 121 - 155 \ 5, 121 - 105 \ 5)
+        Assert.InRange(TopOf(BALLSINBIN, 40), 121 - 155 \ 5, 121 - 105 \ 5)
         Assert.EndsWith("song0.wav", page.meMusic.Source.OriginalString)
     End Sub
 
@@ -233,25 +245,20 @@ Public Class GameTests
         Assert.Equal(LEVELSCREEN, Pixel(5, 5))
         Frames(99 + 31)
         Assert.Equal(BOARDBACK, Pixel(5, 5))
-        Assert.InRange(BinTop(), 121 - 155 \ 5, 121 - 105 \ 5)
+        Assert.InRange(TopOf(BALLSINBIN, 40), 121 - 155 \ 5, 121 - 105 \ 5)
     End Sub
 
     <Fact>
     Sub Job11FullRowEndsTheGameAndAClickStartsOverAtLevelOne()
         StartGame()
-        Dim shots = 0
-        While Pixel(5, 5) <> GAMEOVER AndAlso shots < 30
-            Frames(8)
-            Tap(Key.Space)
-            shots += 1
-        End While
+        ShootUntil(GAMEOVER, 30, False)
         Assert.Equal(GAMEOVER, Pixel(5, 5))
         Assert.Equal(TimeSpan.Zero, page.meMusic.Position)
         host.Click()
         Frames(1)
         Assert.Equal(SPLASH, Pixel(5, 5))
         StartGame()
-        Assert.Equal(110, BinTop())
+        Assert.Equal(110, TopOf(BALLSINBIN, 40))
     End Sub
 
     <Fact>
