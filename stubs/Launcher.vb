@@ -75,12 +75,13 @@ Public Class Launcher
         AddHandler window.KeyUp, Sub(s, e) forward(e.KeyCode, False)
         AddHandler view.MouseUp, Sub(s, e) If e.Button = Forms.MouseButtons.Left Then host.Click()
         AddHandler window.FormClosed, Sub() host.Close()
+        Dim image = host.app.RootVisual.Names.Values.OfType(Of Controls.Image)().First()
         Dim clock = Diagnostics.Stopwatch.StartNew()
         Dim frame As New Forms.Timer With {.Interval = 10}
         AddHandler frame.Tick,
             Sub()
                 host.Advance((clock.Elapsed - Now).TotalMilliseconds)
-                Dim shown = TryCast(host.app.RootVisual.Names.Values.OfType(Of Controls.Image)().First().Source, Media.Imaging.BitmapSource)
+                Dim shown = TryCast(image.Source, Media.Imaging.BitmapSource)
                 If shown Is Nothing Then Return
                 Dim data = screen.LockBits(New Drawing.Rectangle(0, 0, 640, 480), Drawing.Imaging.ImageLockMode.WriteOnly, screen.PixelFormat)
                 Runtime.InteropServices.Marshal.Copy(shown.Pixels, 0, data.Scan0, 640 * 480)
