@@ -653,7 +653,7 @@ Partial Public Class MainPage
         For x As Int64 = 4 To 1 Step -1
             ' This stops the preview at the level's last ball. Indexes stay within the 500 colours
             ' InitBalls fills while MaxBalls stays near its 250 ceiling.
-            If CurrentBall + x <= MaxBalls Then
+            If CurrentBall + x < MaxBalls Then
                 Dim bxbgsrt As Point = New Point(88, 263 - (x * 32))
                 Dim rectBall As Rect = New Rect(TheBalls(CurrentBall + x) * 32, 0, 32, 32)
                 Globals.wbmpBackBuffer.Blit(bxbgsrt, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
