@@ -520,7 +520,7 @@ Partial Public Class MainPage
                 End If
 
                 ' DRAW STUFF ================================================================
-                Dim bxbgsrt As Point
+                Dim pntBall As Point
                 Dim rectBall As Rect
                 surBoardBack.Draw(wbmpStores(surBoardBack.Index))
                 ' Store 7 holds the ball frames. The board draws from the same strip as the cannon
@@ -535,12 +535,12 @@ Partial Public Class MainPage
                 surBallView.Draw(wbmpStores(surBallView.Index))
                 ' The ball loaded in the cannon is drawn at the cannon's row, 17 pixels below the
                 ' cannon sprite's y (24 against 7).
-                bxbgsrt = New Point(206, 24 + (CannonPosition * 32))
+                pntBall = New Point(206, 24 + (CannonPosition * 32))
                 ' Ball colours index 32-pixel frames across store 7. Colour n is taken from x =
                 ' n*32.
                 rectBall = New Rect(TheBalls(CurrentBall) * 32, 0, 32, 32)
                 ' A white tint with alpha blending copies the ball frame without recolouring it.
-                Globals.wbmpBackBuffer.Blit(bxbgsrt, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
+                Globals.wbmpBackBuffer.Blit(pntBall, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
                 surCannon.Draw(wbmpStores(surCannon.Index))
                 surHose.Draw(wbmpStores(surHose.Index))
                 globals.wbmpBackBuffer.DrawLine(78, 407, 78 + (Trig.My_Cos(TimeMeterAngle) * 30), 407 + (Trig.My_Sin(TimeMeterAngle) * 30), Colors.Black)
@@ -654,9 +654,9 @@ Partial Public Class MainPage
             ' This stops the preview at the level's last ball. Indexes stay within the 500 colours
             ' InitBalls fills while MaxBalls stays near its 250 ceiling.
             If CurrentBall + x < MaxBalls Then
-                Dim bxbgsrt As Point = New Point(88, 263 - (x * 32))
+                Dim pntBall As Point = New Point(88, 263 - (x * 32))
                 Dim rectBall As Rect = New Rect(TheBalls(CurrentBall + x) * 32, 0, 32, 32)
-                Globals.wbmpBackBuffer.Blit(bxbgsrt, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
+                Globals.wbmpBackBuffer.Blit(pntBall, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
             End If
         Next
 
