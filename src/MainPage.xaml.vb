@@ -540,7 +540,7 @@ Partial Public Class MainPage
                 ' n*32.
                 rectBall = New Rect(TheBalls(CurrentBall) * 32, 0, 32, 32)
                 ' A white tint with alpha blending copies the ball frame without recolouring it.
-                Globals.wbmpBackBuffer.Blit(pntBall, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
+                globals.wbmpBackBuffer.Blit(pntBall, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
                 surCannon.Draw(wbmpStores(surCannon.Index))
                 surHose.Draw(wbmpStores(surHose.Index))
                 globals.wbmpBackBuffer.DrawLine(78, 407, 78 + (Trig.My_Cos(TimeMeterAngle) * 30), 407 + (Trig.My_Sin(TimeMeterAngle) * 30), Colors.Black)
@@ -656,7 +656,7 @@ Partial Public Class MainPage
             If CurrentBall + x < MaxBalls Then
                 Dim pntBall As Point = New Point(88, 263 - (x * 32))
                 Dim rectBall As Rect = New Rect(TheBalls(CurrentBall + x) * 32, 0, 32, 32)
-                Globals.wbmpBackBuffer.Blit(pntBall, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
+                globals.wbmpBackBuffer.Blit(pntBall, wbmpStores(7), rectBall, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
             End If
         Next
 
