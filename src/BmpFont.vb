@@ -56,7 +56,7 @@ Public Class BmpFont
                     l = CInt(x)
                 Else
                     ' Advance by the previous glyph's pitch plus a one-pixel gap.
-                    l = CInt(l + pitch(tx) + 1)
+                    l = l + pitch(tx) + 1
                 End If
                 tx = lastfrompos
                 pos = New System.Windows.Point(l, y)
@@ -84,7 +84,7 @@ Public Class BmpFont
             If lastx = 1 Then
                 sum = pitch(lastfrompos) + 1
             Else
-                sum = CInt(sum + pitch(lastfrompos) + 1)
+                sum = sum + pitch(lastfrompos) + 1
             End If
             tx = lastfrompos
         Next

@@ -60,8 +60,8 @@ Public Class Trig
 
             rad = (i * Math.PI / 180)
 
-            My_Cos(i) = System.Convert.ToSingle(Math.Cos(rad))
-            My_Sin(i) = System.Convert.ToSingle(Math.Sin(rad))
+            My_Cos(i) = Math.Cos(rad)
+            My_Sin(i) = Math.Sin(rad)
 
         Next
 
