@@ -41,28 +41,28 @@ Public Class BmpFont
                         ByVal sText As String)
 
         Dim l As Integer
-        Dim tx As Integer
-        Dim lastx As Integer
-        Dim lastfrompos As Integer
+        Dim lastglyph As Integer
+        Dim charpos As Integer
+        Dim glyph As Integer
         Dim pos As System.Windows.Point
         Dim rct As Rect
         If sText = "" Then
 
             'Displays
         ElseIf exists Then
-            For lastx = 1 To Len(sText)
-                lastfrompos = AscW(Mid$(sText, lastx, 1)) - 32
-                If lastx = 1 Then
+            For charpos = 1 To Len(sText)
+                glyph = AscW(Mid$(sText, charpos, 1)) - 32
+                If charpos = 1 Then
                     l = CInt(x)
                 Else
                     ' Advance by the previous glyph's pitch plus a one-pixel gap.
-                    l = l + pitch(tx) + 1
+                    l = l + pitch(lastglyph) + 1
                 End If
-                tx = lastfrompos
+                lastglyph = glyph
                 pos = New System.Windows.Point(l, y)
                 ' With 16 frames per row, "A" (index 33) is column 1, row 2; frames start one
                 ' pixel down.
-                rct = New Rect((lastfrompos Mod FramesPerRow) * w, (lastfrompos \ FramesPerRow) * h + 1, w, h)
+                rct = New Rect((glyph Mod FramesPerRow) * w, (glyph \ FramesPerRow) * h + 1, w, h)
                 wbmpBackBuffer.Blit(pos, wbmp, rct, Colors.White, WriteableBitmapExtensions.BlendMode.Alpha)
             Next
         End If
@@ -74,19 +74,17 @@ Public Class BmpFont
     ''' </summary>
     Public Function GetStringWidth(ByVal sText As String) As Long
 
-        Dim lastx As Integer
-        Dim lastfrompos As Integer
-        Dim tx As Integer
+        Dim charpos As Integer
+        Dim glyph As Integer
 
         Dim sum As Integer = 0
-        For lastx = 1 To Len(sText)
-            lastfrompos = AscW(Mid$(sText, lastx, 1)) - 32
-            If lastx = 1 Then
-                sum = pitch(lastfrompos) + 1
+        For charpos = 1 To Len(sText)
+            glyph = AscW(Mid$(sText, charpos, 1)) - 32
+            If charpos = 1 Then
+                sum = pitch(glyph) + 1
             Else
-                sum = sum + pitch(lastfrompos) + 1
+                sum = sum + pitch(glyph) + 1
             End If
-            tx = lastfrompos
         Next
         Return sum
     End Function
