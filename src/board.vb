@@ -49,12 +49,12 @@ Public Class board
     End Sub
 
     ''' <summary>
-    ''' A ball enters only an empty index-0 cell, bumping x; True means it was full.
+    ''' A ball enters only an empty index-0 cell, bumping CurrentBall; True means it was full.
     ''' </summary>
-    Function SpawnBall(ByRef x As Long, ByVal CannonPos As Long, ByVal Currentball As Long) As Boolean
+    Function SpawnBall(ByRef CurrentBall As Long, ByVal CannonPos As Long, ByVal BallColor As Long) As Boolean
         If TheBoard(CannonPos, 0) < 0 Then
-            TheBoard(CannonPos, 0) = Currentball
-            x = x + 1
+            TheBoard(CannonPos, 0) = BallColor
+            CurrentBall = CurrentBall + 1
             Return False
         Else
             Return True
