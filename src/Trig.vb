@@ -26,11 +26,11 @@ Public Class Trig
 
     Public Shared Function CalculatePointDistance(ByVal pointStart As Point, ByVal pointEnd As Point) As Double
         Dim dReturnValue As Double
-        Dim i1, i2 As Double
+        Dim dYSquared, dXSquared As Double
 
-        i1 = Math.Pow((pointEnd.Y - pointStart.Y), 2)
-        i2 = Math.Pow((pointEnd.X - pointStart.X), 2)
-        dReturnValue = Math.Sqrt(i1 + i2)
+        dYSquared = Math.Pow((pointEnd.Y - pointStart.Y), 2)
+        dXSquared = Math.Pow((pointEnd.X - pointStart.X), 2)
+        dReturnValue = Math.Sqrt(dYSquared + dXSquared)
 
         Return dReturnValue
     End Function
