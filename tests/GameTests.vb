@@ -3,7 +3,7 @@ Imports System.Windows.Input
 Imports Xunit
 
 ''' <summary>
-''' The jobs, played through App and MainPage in the Launcher: frames, ticks, keys and clicks come
+''' The game, played through App and MainPage in the Launcher: frames, ticks, keys and clicks come
 ''' from the launcher's calls, and what the game shows is read from the back buffer, whose
 ''' placeholder art has one colour a file.
 ''' </summary>
@@ -98,13 +98,13 @@ Public Class GameTests
     End Function
 
     <Fact>
-    Sub Job01StartShowsTheSplash()
+    Sub StartShowsTheSplash()
         Frames(1)
         Assert.Equal(SPLASH, Pixel(320, 240))
     End Sub
 
     <Fact>
-    Sub Job02NewGameShowsTheLevelScreenThenLevelOne()
+    Sub NewGameShowsTheLevelScreenThenLevelOne()
         Frames(1)
         host.Click()
         Frames(1)
@@ -122,7 +122,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job03ArrowsMoveCannonAndHoseAndClampAtTheEnds()
+    Sub ArrowsMoveCannonAndHoseAndClampAtTheEnds()
         StartGame()
         Tap(Key.Right)
         Assert.Equal(8, CannonRow())
@@ -139,7 +139,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job04SpaceFiresIntoTheCannonRowOnlyInsideTheMeterWindow()
+    Sub SpaceFiresIntoTheCannonRowOnlyInsideTheMeterWindow()
         StartGame()
         Dim before = BallsInRow(9)
         ' The meter has just been reset by the sweep: a press now is refused, and holding the key
@@ -161,7 +161,7 @@ Public Class GameTests
     End Function
 
     <Fact>
-    Sub Job05MeterSweepsAndAutofiresWhenFull()
+    Sub MeterSweepsAndAutofiresWhenFull()
         StartGame()
         Dim before = BallsInRow(9)
         Assert.InRange(NeedleTop(78), 390, 393)
@@ -174,7 +174,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job06TenthOverflowInARowBlasts()
+    Sub TenthOverflowInARowBlasts()
         StartGame()
         For i = 1 To 9
             Tap(Key.Right)
@@ -190,7 +190,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job07BallsRollAndFourOfAColourClearAndScore()
+    Sub BallsRollAndFourOfAColourClearAndScore()
         StartGame()
         Frames(10)
         Tap(Key.Space)
@@ -216,7 +216,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job08ScreenShowsNextBallsLoadedBallLevelAndTip()
+    Sub ScreenShowsNextBallsLoadedBallLevelAndTip()
         StartGame()
         For x = 1 To 4
             Assert.Equal(BALL, Pixel(90, 265 - x * 32))
@@ -228,7 +228,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job09LevelEndsWhenTheBallsRunOut()
+    Sub LevelEndsWhenTheBallsRunOut()
         StartGame()
         Assert.InRange(ShootUntil(LEVELSCREEN, 80, True), 55, 60)
         Assert.Equal(LEVELSCREEN, Pixel(5, 5))
@@ -239,7 +239,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job10CheatKeyEndsTheLevel()
+    Sub CheatKeyEndsTheLevel()
         StartGame()
         Tap(Key.L)
         Assert.Equal(LEVELSCREEN, Pixel(5, 5))
@@ -249,7 +249,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job11FullRowEndsTheGameAndAClickStartsOverAtLevelOne()
+    Sub FullRowEndsTheGameAndAClickStartsOverAtLevelOne()
         StartGame()
         ShootUntil(GAMEOVER, 30, False)
         Assert.Equal(GAMEOVER, Pixel(5, 5))
@@ -262,7 +262,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job12MusicLoopsStopsAndRestartsAndFollowsTheLevel()
+    Sub MusicLoopsStopsAndRestartsAndFollowsTheLevel()
         StartGame()
         Frames(45)
         ' The tracks last a second: one that ended has started over.
@@ -294,7 +294,7 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Sub Job13HandlerExceptionIsReportedAndTheGameGoesOn()
+    Sub HandlerExceptionIsReportedAndTheGameGoesOn()
         Dim report As New IO.StringWriter
         Dim stderr = Console.Error
         Console.SetError(report)
